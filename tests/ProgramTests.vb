@@ -49,6 +49,16 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub ShowErrorMessagesShowsTheDiagnosticsInMessageBoxes()
+        Key(currentUser, "software/vb and vba program settings/elnetosoftware/uninstaller", Value("ShowErrorMessages", "string", "True"))
+        Key(localMachine, "software/microsoft/windows/currentversion/uninstall/{e}", Value("DisplayName", "string", "Elneto Software Add-Ins"))
+        Dim program As Process = Start("/silent")
+        ' A silent run shows no window of its own: this is the box that tells of the removed Control Panel entry.
+        PressKey(1, "Return")
+        Assert.False(program.HasExited)
+    End Sub
+
+    <Fact>
     Public Sub SilentUninstallRemovesTheVendorsEntriesAndKeepsOthers()
         Key(currentUser, AddInKey)
         Key(currentUser, "software/microsoft/office/outlook/addins/other.connect")
@@ -136,7 +146,7 @@ Public Class ProgramTests
     ''' </summary>
     Private Shared Sub PressKey(ByVal count As Integer, ByVal keyName As String)
         For attempt As Integer = 1 To 100
-            Dim ids() As String = Run("xdotool", "search --name """ & WindowTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim ids() As String = Run("xdotool", "search --onlyvisible --name """ & WindowTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
             If ids.Length >= count Then
                 Thread.Sleep(500)
                 Run("xdotool", "windowfocus --sync " & ids.Max(Function(id) CLng(id)) & " key " & keyName)
