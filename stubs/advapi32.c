@@ -72,7 +72,7 @@ static int find_entry(char *folder, size_t size, const char *name)
 }
 
 /* Turns path (a key's folder) into the folder of its subkey; creates what is missing when
-   created is not NULL, and sets *created when it made the last part. 0 on success. */
+   created is not NULL, and sets *created when it made any part (then the last is new too). 0 on success. */
 static int resolve(char *path, size_t size, const char *subKey, int *created)
 {
     char part[1024];
@@ -103,8 +103,6 @@ static int resolve(char *path, size_t size, const char *subKey, int *created)
                 if (mkdir(path, 0777) != 0)
                     return ERROR_ACCESS_DENIED;
                 *created = 1;
-            } else if (created) {
-                *created = 0;
             }
         }
         p += n;
