@@ -730,16 +730,16 @@ ErrorOccurred:
 
         'First, get valid location names (Location<nn>)
         trustedLocationsRegKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations", True)
-        ' Subkeys are expected to be named Location0 to Location(n-1), taken from the count. A
-        ' missing number opens as Nothing and the next call raises into the handler. At most one
-        ' matching location is removed per call.
+        ' The subkeys are taken by name, so a gap left in the Location numbers is passed over. At
+        ' most one matching location is removed per call.
+        Dim locationNames() As String = trustedLocationsRegKey.GetSubKeyNames()
         For locationNumber = 0 To trustedLocationsRegKey.SubKeyCount - 1
-            trustedLocationsRegKeyPath = "Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations\Location" & locationNumber.ToString()
+            trustedLocationsRegKeyPath = "Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations\" & locationNames(locationNumber)
             atLine = 4
             thisTrustedLocationRegKey = My.Computer.Registry.CurrentUser.OpenSubKey(trustedLocationsRegKeyPath, True)
             atLine = 6
-            ' A location without a Description raises on ToString and ends in the handler.
-            Dim locationDescription As String = thisTrustedLocationRegKey.GetValue("Description").ToString()
+            ' A location without a Description reads as an empty string.
+            Dim locationDescription As String = thisTrustedLocationRegKey.GetValue("Description", "").ToString()
             If (locationDescription.Contains("Elneto Software")) Then
                 removed = True
                 atLine = 8
@@ -753,7 +753,7 @@ ErrorOccurred:
 
         If (removed = True) Then
             atLine = 12
-            trustedLocationsRegKey.DeleteSubKeyTree("Location" & locationNumber.ToString())
+            trustedLocationsRegKey.DeleteSubKeyTree(locationNames(locationNumber))
         End If
 
         atLine = 14

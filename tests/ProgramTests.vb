@@ -82,7 +82,9 @@ Public Class ProgramTests
         Key(localMachine, products & "o/installproperties", Value("DisplayName", "string", "Other"))
         Dim trusted As String = "software/microsoft/office/16.0/word/security/trusted locations/location"
         Key(currentUser, trusted & "0", Value("Description", "string", "Other"))
-        Key(currentUser, trusted & "1", Value("Description", "string", "Elneto Software templates"))
+        ' Location1 has no Description, and Location2 was removed by the user.
+        Key(currentUser, trusted & "1")
+        Key(currentUser, trusted & "3", Value("Description", "string", "Elneto Software templates"))
         Dim documents As String = Path.Combine(home, "Elneto Software")
         For Each file As String In {".local/share/ElnetoSoftware/x/a.dll", ".local/share/Programs/Common/Elneto Software/b.dll",
                                     "Elneto Software/PageSettings.xml", "Elneto Software/EmailPageSettings.xml", "Elneto Software/keep.txt"}
@@ -101,7 +103,7 @@ Public Class ProgramTests
                                     Path.Combine(registryPath, "ClassesRoot/clsid/{54015994-c260-4197-ade7-d28db6a5a8a7}"), Path.Combine(localMachine, "software/elnetosoftware"),
                                     Path.Combine(currentUser, String.Format(resiliency, 16)), Path.Combine(currentUser, settings & "ElnetoSoftware.Connect"),
                                     Path.Combine(currentUser, settings & "ElnetoSoftware.LibraryDMS"), Path.Combine(localMachine, uninstall & "{e}"),
-                                    Path.Combine(localMachine, products & "e"), Path.Combine(currentUser, trusted & "1"), Path.Combine(home, ".local/share/ElnetoSoftware"),
+                                    Path.Combine(localMachine, products & "e"), Path.Combine(currentUser, trusted & "3"), Path.Combine(home, ".local/share/ElnetoSoftware"),
                                     Path.Combine(home, ".local/share/Programs/Common/Elneto Software"), Path.Combine(documents, "PageSettings.xml"), Path.Combine(documents, "EmailPageSettings.xml")}
             Assert.False(Directory.Exists(gone) OrElse System.IO.File.Exists(gone), gone)
         Next
