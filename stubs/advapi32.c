@@ -246,9 +246,9 @@ int RegEnumValueA(intptr_t hKey, int dwIndex, char *lpValueName, int *lpcValueNa
     return result;
 }
 
-int64_t RegDeleteValueA(int64_t hKey, const char *lpValueName)
+int RegDeleteValueA(int hKey, const char *lpValueName)
 {
-    char file[4096], name[4096], *text = read_values((int)hKey, file, sizeof file), *pos = text, *start, *end;
+    char file[4096], name[4096], *text = read_values(hKey, file, sizeof file), *pos = text, *start, *end;
     int result = ERROR_FILE_NOT_FOUND;
     while (pos && (start = next_value(pos, name, sizeof name, &end)) != NULL) {
         if (strcasecmp(name, lpValueName) == 0) {
