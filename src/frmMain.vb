@@ -15,9 +15,9 @@ Friend Class frmMain
 
 #Region " Private methods for loading and invoking DLLs "
 
-    Private Declare Auto Function LoadLibrary Lib "kernel32" (ByVal dllPath As String) As Integer
-    Private Declare Function GetProcAddress Lib "kernel32" (ByVal moduleHandle As Integer, ByVal procName As String) As Integer
-    Private Declare Function FreeLibrary Lib "kernel32" (ByVal moduleHandle As Integer) As Integer
+    Private Declare Auto Function LoadLibrary Lib "kernel32" (ByVal dllPath As String) As IntPtr
+    Private Declare Function GetProcAddress Lib "kernel32" (ByVal moduleHandle As IntPtr, ByVal procName As String) As IntPtr
+    Private Declare Function FreeLibrary Lib "kernel32" (ByVal moduleHandle As IntPtr) As Integer
     ''' <summary>
     ''' This matches DllUnregisterServer: no arguments, with the HRESULT returned as Integer.
     ''' </summary>
@@ -829,11 +829,11 @@ ErrorOccurred:
 
         ' A nonzero handle means the library loaded. A DLL without DllUnregisterServer is still
         ' loaded and then freed.
-        Dim dllModuleHandle As Integer = LoadLibrary(dllFullPath)
-        If dllModuleHandle Then
-            Dim procAddress As Integer = GetProcAddress(dllModuleHandle, methodName)
-            If procAddress Then
-                Dim delegateObj As [Delegate] = System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(New System.IntPtr(procAddress), DelegateFunctionType)
+        Dim dllModuleHandle As IntPtr = LoadLibrary(dllFullPath)
+        If dllModuleHandle <> IntPtr.Zero Then
+            Dim procAddress As IntPtr = GetProcAddress(dllModuleHandle, methodName)
+            If procAddress <> IntPtr.Zero Then
+                Dim delegateObj As [Delegate] = System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(procAddress, DelegateFunctionType)
                 ' The HRESULT from DllUnregisterServer is not checked. True means only that the
                 ' export was found and called.
                 Dim retVal2 As Integer = CInt(delegateObj.DynamicInvoke())
@@ -851,7 +851,7 @@ ErrorOccurred:
 ErrorOccurred:
         MyMsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "RegistryUninstall.APIInvoke(" & dllFullPath & ")")
         Err.Clear()
-        If dllModuleHandle Then
+        If dllModuleHandle <> IntPtr.Zero Then
             FreeLibrary(dllModuleHandle)
         End If
         Exit Function
