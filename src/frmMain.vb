@@ -247,7 +247,7 @@ ErrorOccurred:
         ' and those containing the vendor's Common Files folder are removed.
         If useKey = 0 Then
             entries = reg.GetValueNames()
-            For i = 0 To entries.Length
+            For i = 0 To entries.Length - 1
                 If entries(i).Contains("\Common Files\Elneto Software") Then
                     MyMsgBox("Deleted Vaule Name: " & entries(i), MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName)
                     reg.DeleteValue(entries(i))
@@ -261,7 +261,7 @@ ErrorOccurred:
         useKey = reg.OpenKey("SOFTWARE\WOW6432Node\Microsoft\Windows\CurrentVersion\SharedDlls", HKEY_LOCAL_MACHINE, KEY_ALL_ACCESS)
         If useKey = 0 Then
             entries = reg.GetValueNames()
-            For i = 0 To entries.Length
+            For i = 0 To entries.Length - 1
                 If entries(i).Contains("\Common Files\Elneto Software") Then
                     MyMsgBox("Delete Vaule Name: " & entries(i), MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName)
                     reg.DeleteValue(entries(i))
