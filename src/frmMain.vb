@@ -541,6 +541,7 @@ ErrorOccurred:
                 ' is case-sensitive.
                 If displayName.Contains("ElnetoSoftware") Or displayName.Contains("Elneto Software") Then
                     regRoot.DeleteSubKeyTree(subkeyPath)
+                    ret = True
                     MyMsgBox("Successfully removed " & displayName & " from Control Panel", MsgBoxStyle.OkOnly, "Elneto Software Uninstall Add-Ins Tool")
                 End If
             End If
@@ -595,6 +596,7 @@ ErrorOccurred:
                         regSecondLevelSubkey = Nothing
                         If displayName.Contains("ElnetoSoftware") Or displayName.Contains("Elneto Software") Then
                             regFirstLevelSubkey.DeleteSubKeyTree(secondLevelSubkeyPath)
+                            ret = True
                             MyMsgBox("Successfully removed " & displayName & " from Control Panel", MsgBoxStyle.OkOnly, "Elneto Software Uninstall Add-Ins Tool")
                         End If
                     End If

@@ -51,11 +51,12 @@ Public Class ProgramTests
     <Fact>
     Public Sub ShowErrorMessagesShowsTheDiagnosticsInMessageBoxes()
         Key(currentUser, "software/vb and vba program settings/elnetosoftware/uninstaller", Value("ShowErrorMessages", "string", "True"))
-        Key(localMachine, "software/microsoft/windows/currentversion/uninstall/{e}", Value("DisplayName", "string", "Elneto Software Add-Ins"))
+        Dim entry As String = Key(localMachine, "software/microsoft/windows/currentversion/uninstall/{e}", Value("DisplayName", "string", "Elneto Software Add-Ins"))
         Dim program As Process = Start("/silent")
         ' A silent run shows no window of its own: this is the box that tells of the removed Control Panel entry.
         PressKey(1, "Return")
         Assert.False(program.HasExited)
+        Assert.False(Directory.Exists(entry))
     End Sub
 
     <Fact>
@@ -75,7 +76,7 @@ Public Class ProgramTests
         Dim sharedDlls As String = Key(localMachine, "software/microsoft/windows/currentversion/shareddlls",
             Value("C:\Windows\a.dll", "int", "1"), Value("C:\Program Files\Common Files\Elneto Software\b.dll", "int", "1"), Value("x&y", "int", "2"))
         Dim uninstall As String = "software/microsoft/windows/currentversion/uninstall/"
-        Key(localMachine, uninstall & "{e}", Value("DisplayName", "string", "Elneto Software Add-Ins"))
+        ' No Uninstall key holds the vendor's entry, so it is looked for under Installer.
         Key(localMachine, uninstall & "{o}", Value("DisplayName", "string", "Other"))
         Dim products As String = "software/microsoft/windows/currentversion/installer/userdata/s-1-5-18/products/"
         Key(localMachine, products & "e/installproperties", Value("DisplayName", "string", "ElnetoSoftware Engine"))
@@ -102,7 +103,7 @@ Public Class ProgramTests
         For Each gone As String In {Path.Combine(currentUser, AddInKey), Path.Combine(localMachine, "software/wow6432node/microsoft/office/outlook/addins/elnetoresiliency"),
                                     Path.Combine(registryPath, "ClassesRoot/clsid/{54015994-c260-4197-ade7-d28db6a5a8a7}"), Path.Combine(localMachine, "software/elnetosoftware"),
                                     Path.Combine(currentUser, String.Format(resiliency, 16)), Path.Combine(currentUser, settings & "ElnetoSoftware.Connect"),
-                                    Path.Combine(currentUser, settings & "ElnetoSoftware.LibraryDMS"), Path.Combine(localMachine, uninstall & "{e}"),
+                                    Path.Combine(currentUser, settings & "ElnetoSoftware.LibraryDMS"),
                                     Path.Combine(localMachine, products & "e"), Path.Combine(currentUser, trusted & "3"), Path.Combine(home, ".local/share/ElnetoSoftware"),
                                     Path.Combine(home, ".local/share/Programs/Common/Elneto Software"), Path.Combine(documents, "PageSettings.xml"), Path.Combine(documents, "EmailPageSettings.xml")}
             Assert.False(Directory.Exists(gone) OrElse System.IO.File.Exists(gone), gone)
