@@ -413,6 +413,8 @@ ErrorOccurred:
                         reg = Nothing
                     End If
                 End If
+            Else
+                regDisabledItems.Close()
             End If
         End If
 
@@ -764,6 +766,8 @@ ErrorOccurred:
 
 
 ErrorOccurred:
+        If Not thisTrustedLocationRegKey Is Nothing Then thisTrustedLocationRegKey.Close()
+        If Not trustedLocationsRegKey Is Nothing Then trustedLocationsRegKey.Close()
         MyMsgBox("Error occurred at line " & atLine & ".  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "RemoveTrustedFoldeRLocation")
         Err.Clear()
         Exit Function
