@@ -737,7 +737,7 @@ ErrorOccurred:
         ' The subkeys are taken by name, so a gap left in the Location numbers is passed over. At
         ' most one matching location is removed per call.
         Dim locationNames() As String = trustedLocationsRegKey.GetSubKeyNames()
-        For locationNumber = 0 To trustedLocationsRegKey.SubKeyCount - 1
+        For locationNumber = 0 To locationNames.Length - 1
             trustedLocationsRegKeyPath = "Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations\" & locationNames(locationNumber)
             atLine = 4
             thisTrustedLocationRegKey = My.Computer.Registry.CurrentUser.OpenSubKey(trustedLocationsRegKeyPath, True)
