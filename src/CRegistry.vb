@@ -122,16 +122,16 @@ QueryValueExError:
 		Resume QueryValueExExit
 	End Function
 
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		m_defaultKey = "Software\Microsoft\Office\"
 		m_newKey = False
 		m_keyIsOpen = False
 	End Sub
 	Public Sub New()
 		MyBase.New()
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
-	Private Sub Class_Terminate_Renamed()
+	Private Sub Class_Terminate()
 		If m_keyIsOpen Then
 			RegCloseKey(m_hKey)
 			m_keyIsOpen = False
@@ -176,22 +176,22 @@ QueryValueExError:
 	End Function
 
 	Public Function OpenKey(Optional ByRef keyName As String = "", Optional ByRef hKey As Integer = HKEY_CURRENT_USER, Optional ByRef samDesired As Integer = KEY_ALL_ACCESS) As Integer
-		Dim k As Integer
-		Dim key1 As String
+		Dim disposition As Integer
+		Dim keyPath As String
 		' An empty name falls back to DefaultKey, which is relative to hKey (HKEY_CURRENT_USER by
 		' default).
 		If keyName = "" Then
-			key1 = m_defaultKey
+			keyPath = m_defaultKey
 		Else
-			key1 = keyName
+			keyPath = keyName
 		End If
 		' RegCreateKeyEx creates the key if it is absent, so a missing key is created rather than
 		' reported. The handle in m_hKey is overwritten, so call CloseKey before opening another
 		' key.
-		OpenKey = RegCreateKeyEx(hKey, key1, 0, 0, REG_OPTION_NON_VOLATILE, samDesired, 0, m_hKey, k)
+		OpenKey = RegCreateKeyEx(hKey, keyPath, 0, 0, REG_OPTION_NON_VOLATILE, samDesired, 0, m_hKey, disposition)
 		If OpenKey = 0 Then
 			' Once set, m_newKey stays True for the life of this object.
-			If k = REG_CREATED_NEW_KEY Then m_newKey = True
+			If disposition = REG_CREATED_NEW_KEY Then m_newKey = True
 			m_keyIsOpen = True
 		End If
 	End Function
@@ -218,22 +218,22 @@ QueryValueExError:
 
 	Public Function FindFirst() As String
 		Dim res As Integer
-		Dim name1 As String
-		Dim len1 As Integer
+		Dim subKeyName As String
+		Dim nameLength As Integer
 		Dim ft As FILETIME
 
 		FindFirst = ""
-		name1 = Space(256)
+		subKeyName = Space(256)
 		m_index = 0
-		' The buffer holds 256 characters, and len1 tells the API its capacity. On return len1 is
-		' the name length without the null.
-		len1 = 255
+		' The buffer holds 256 characters, and nameLength tells the API its capacity. On return
+		' nameLength is the name length without the null.
+		nameLength = 255
 
-		res = RegEnumKeyEx(m_hKey, m_index, name1, len1, 0, "", 0, ft)
+		res = RegEnumKeyEx(m_hKey, m_index, subKeyName, nameLength, 0, "", 0, ft)
 
 		' 234 (more data) is also accepted, and whatever length came back is returned. An empty
 		' result means there are no more subkeys or the call failed.
-		If res = ERROR_NONE Or res = 234 Then FindFirst = Left(name1, len1)
+		If res = ERROR_NONE Or res = 234 Then FindFirst = Left(subKeyName, nameLength)
 		' Leaves the position at 1, so the next FindNext returns the second subkey.
 		m_index = m_index + 1
 
@@ -241,8 +241,8 @@ QueryValueExError:
 
 	Public Function FindNext(Optional ByRef index As Integer = -1) As String
 		Dim res As Integer
-		Dim name1 As String
-		Dim len1 As Integer
+		Dim subKeyName As String
+		Dim nameLength As Integer
 		Dim ft As FILETIME
 		FindNext = ""
 
@@ -250,13 +250,13 @@ QueryValueExError:
 		' Passing an index moves the enumeration there. Deleting the subkey just returned shifts
 		' later subkeys down one index.
 		If Not (index = -1) Then m_index = index
-		name1 = Space(256)
-		len1 = 255
-		res = RegEnumKeyEx(m_hKey, m_index, name1, len1, 0, "", 0, ft)
+		subKeyName = Space(256)
+		nameLength = 255
+		res = RegEnumKeyEx(m_hKey, m_index, subKeyName, nameLength, 0, "", 0, ft)
 		' The position advances even when the call fails.
 		m_index = m_index + 1
 
-		If res = ERROR_NONE Or res = 234 Then FindNext = Left(name1, len1)
+		If res = ERROR_NONE Or res = 234 Then FindNext = Left(subKeyName, nameLength)
 	End Function
 
 	Public Function DeleteKey(ByRef subKey As String) As Boolean

@@ -1,4 +1,4 @@
-Module Globals_Renamed
+Module Globals
     Public Const m_friendlyName As String = "Elneto Software Uninstall Add-Ins Tool"
     ''' <summary>
     ''' Visual Basic's SaveSetting and GetSetting store values beneath this key.
