@@ -189,7 +189,7 @@ QueryValueExError:
 		' reported. The handle in m_hKey is overwritten, so call CloseKey before opening another
 		' key.
 		OpenKey = RegCreateKeyEx(hKey, keyPath, 0, 0, REG_OPTION_NON_VOLATILE, samDesired, 0, m_hKey, disposition)
-		If OpenKey = 0 Then
+		If OpenKey = ERROR_NONE Then
 			' Once set, m_newKey stays True for the life of this object.
 			If disposition = REG_CREATED_NEW_KEY Then m_newKey = True
 			m_keyIsOpen = True
@@ -267,7 +267,7 @@ QueryValueExError:
 		' SHDeleteKey also removes every subkey and value beneath subKey. On failure a message is
 		' shown and False is returned.
 		Result = SHDeleteKey(m_hKey, subKey)
-		If Result = 0 Then
+		If Result = ERROR_NONE Then
 			Return True
 		Else
 			MsgBox("Error " & CStr(Err.LastDllError) & " occurred deleting key " & subKey & ".  Continuing...", MsgBoxStyle.OkOnly, "Elneto Software Uninstall Add-Ins Tool")
@@ -296,7 +296,7 @@ ErrTrap:
 			nameLen = 256
 			retVal = RegEnumValue(m_hKey, count, sb, nameLen, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero)
 			' Any nonzero result ends the loop, including the normal end-of-list code.
-			If retVal <> 0 Then
+			If retVal <> ERROR_NONE Then
 				Exit While
 			End If
 			sc.Add(sb.ToString())
@@ -323,8 +323,8 @@ ErrTrap:
 		Dim Result As Integer
 
 		' On failure a message is shown and False is returned.
-		Result = CInt(RegDeleteValue(m_hKey, Value))
-		If Result = 0 Then
+		Result = RegDeleteValue(m_hKey, Value)
+		If Result = ERROR_NONE Then
 			Return True
 		Else
 			MsgBox("Error " & CStr(Err.LastDllError) & " occurred deleting key " & [Value] & ".  Continuing...", MsgBoxStyle.OkOnly, "Elneto Software Uninstall Add-Ins Tool")
