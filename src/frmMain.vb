@@ -196,28 +196,27 @@ ErrorOccurred:
 
         Dim reg As Microsoft.Win32.RegistryKey
         Dim writableMode As Boolean = True
-        ' The two names are inverted. subKeyName gets the parent path and parentKey gets the last
-        ' segment. For "Software\Microsoft\Office\Outlook\AddIns\X", the parent "...\AddIns" is
-        ' opened writable and the tree "X" is deleted from it. The path helpers work here because
-        ' registry paths also use backslashes.
-        Dim subKeyName As String = System.IO.Path.GetDirectoryName(fullKeyName)
-        Dim parentKey As String = System.IO.Path.GetFileName(fullKeyName)
+        ' For "Software\Microsoft\Office\Outlook\AddIns\X", the parent "...\AddIns" is opened
+        ' writable and the tree "X" is deleted from it. The path helpers work here because registry
+        ' paths also use backslashes.
+        Dim parentKeyName As String = System.IO.Path.GetDirectoryName(fullKeyName)
+        Dim leafKeyName As String = System.IO.Path.GetFileName(fullKeyName)
 
         'open key based on root key constant
         If hkeyWanted = HKEY_CURRENT_USER Then
-            reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKeyName, writableMode)
+            reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(parentKeyName, writableMode)
         ElseIf hkeyWanted = HKEY_LOCAL_MACHINE Then
-            reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(subKeyName, writableMode)
+            reg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(parentKeyName, writableMode)
         ElseIf hkeyWanted = HKEY_CLASSES_ROOT Then
-            reg = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(subKeyName, writableMode)
+            reg = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(parentKeyName, writableMode)
         Else
             ' Any other root value falls back to HKEY_CURRENT_USER.
-            reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKeyName, writableMode)
+            reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(parentKeyName, writableMode)
         End If
 
         'Key found. Delete it from registry
         If Not reg Is Nothing Then
-            reg.DeleteSubKeyTree(parentKey)
+            reg.DeleteSubKeyTree(leafKeyName)
             ' A missing leaf makes DeleteSubKeyTree raise. The error is cleared so an absent key
             ' counts as already removed, and Close still runs.
             Err.Clear()
@@ -431,42 +430,42 @@ ErrorOccurred:
     Function DeleteResiliencyKey() As Boolean
         On Error Resume Next
         Dim keyPath As String
-        Dim regDisabledItems As Microsoft.Win32.RegistryKey
+        Dim regResiliency As Microsoft.Win32.RegistryKey
         Dim ret As Boolean
 
         keyPath = "Software\Microsoft\Office\11.0\Outlook\Resiliency"
-        regDisabledItems = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
-        If Not regDisabledItems Is Nothing Then
-            ret = DeleteSpecificResiliencyKey(regDisabledItems)
-            regDisabledItems = Nothing
+        regResiliency = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
+        If Not regResiliency Is Nothing Then
+            ret = DeleteSpecificResiliencyKey(regResiliency)
+            regResiliency = Nothing
         End If
 
         keyPath = "Software\Microsoft\Office\12.0\Outlook\Resiliency"
-        regDisabledItems = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
-        If Not regDisabledItems Is Nothing Then
-            ret = DeleteSpecificResiliencyKey(regDisabledItems)
-            regDisabledItems = Nothing
+        regResiliency = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
+        If Not regResiliency Is Nothing Then
+            ret = DeleteSpecificResiliencyKey(regResiliency)
+            regResiliency = Nothing
         End If
 
         keyPath = "Software\Microsoft\Office\14.0\Outlook\Resiliency"
-        regDisabledItems = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
-        If Not regDisabledItems Is Nothing Then
-            ret = DeleteSpecificResiliencyKey(regDisabledItems)
-            regDisabledItems = Nothing
+        regResiliency = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
+        If Not regResiliency Is Nothing Then
+            ret = DeleteSpecificResiliencyKey(regResiliency)
+            regResiliency = Nothing
         End If
 
         keyPath = "Software\Microsoft\Office\15.0\Outlook\Resiliency"
-        regDisabledItems = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
-        If Not regDisabledItems Is Nothing Then
-            ret = DeleteSpecificResiliencyKey(regDisabledItems)
-            regDisabledItems = Nothing
+        regResiliency = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
+        If Not regResiliency Is Nothing Then
+            ret = DeleteSpecificResiliencyKey(regResiliency)
+            regResiliency = Nothing
         End If
 
         keyPath = "Software\Microsoft\Office\16.0\Outlook\Resiliency"
-        regDisabledItems = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
-        If Not regDisabledItems Is Nothing Then
-            ret = DeleteSpecificResiliencyKey(regDisabledItems)
-            regDisabledItems = Nothing
+        regResiliency = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyPath, True)
+        If Not regResiliency Is Nothing Then
+            ret = DeleteSpecificResiliencyKey(regResiliency)
+            regResiliency = Nothing
         End If
 
         DeleteResiliencyKey = ret
@@ -635,9 +634,9 @@ ErrorOccurred:
         Dim fn As String
         Dim atLine As Integer = 2
         Dim elnetoSoftwareFolder As String
-        Dim spSFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
+        Dim specialFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
         'Common Files
-        elnetoSoftwareFolder = spSFolder & "\Elneto Software\"
+        elnetoSoftwareFolder = specialFolder & "\Elneto Software\"
         atLine = 3
         If System.IO.Directory.Exists(elnetoSoftwareFolder) = True Then
             atLine = 4
@@ -652,8 +651,8 @@ ErrorOccurred:
         ' A 32-bit process already gets the x86 Common Files folder from CommonProgramFiles. So
         ' the second folder is checked only from a 64-bit process.
         If IntPtr.Size = 8 Then
-            spSFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86)
-            elnetoSoftwareFolder = spSFolder & "\Elneto Software\"
+            specialFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86)
+            elnetoSoftwareFolder = specialFolder & "\Elneto Software\"
             If System.IO.Directory.Exists(elnetoSoftwareFolder) = True Then
                 atLine = 102
                 UnregisterAndDeleteDLLs(elnetoSoftwareFolder)
@@ -664,8 +663,8 @@ ErrorOccurred:
 
         'C:\Users\***\AppData\Local\Programs\Common\Elneto Software
         atLine = 20
-        spSFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-        elnetoSoftwareFolder = spSFolder & "\Programs\Common\Elneto Software\"
+        specialFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        elnetoSoftwareFolder = specialFolder & "\Programs\Common\Elneto Software\"
         If System.IO.Directory.Exists(elnetoSoftwareFolder) = True Then
             atLine = 24
             UnregisterAndDeleteDLLs(elnetoSoftwareFolder)
@@ -676,8 +675,8 @@ ErrorOccurred:
         'C:\Users\***\Documents\Elneto Software\PageSettings.xml
         'C:\Users\***\Documents\Elneto Software\EmailPageSettings
         atLine = 30
-        spSFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-        elnetoSoftwareFolder = spSFolder & "\Elneto Software\"
+        specialFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+        elnetoSoftwareFolder = specialFolder & "\Elneto Software\"
         ' Only the two settings files are deleted here. The Documents folder and anything else in
         ' it stay.
         If System.IO.Directory.Exists(elnetoSoftwareFolder) = True Then
@@ -695,8 +694,8 @@ ErrorOccurred:
 
         'C:\Users\***\AppData\Local\ElnetoSoftware
         atLine = 20
-        spSFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-        elnetoSoftwareFolder = spSFolder & "\ElnetoSoftware\"
+        specialFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        elnetoSoftwareFolder = specialFolder & "\ElnetoSoftware\"
         If System.IO.Directory.Exists(elnetoSoftwareFolder) = True Then
             atLine = 24
             UnregisterAndDeleteDLLs(elnetoSoftwareFolder)
@@ -729,7 +728,7 @@ ErrorOccurred:
         Dim trustedLocationsRegKeyPath As String = ""
 
         Dim atLine As Integer = 2
-        Dim locationNumber As Integer
+        Dim locationIdx As Integer
         Dim removed As Boolean = False
 
         'First, get valid location names (Location<nn>)
@@ -737,8 +736,8 @@ ErrorOccurred:
         ' The subkeys are taken by name, so a gap left in the Location numbers is passed over. At
         ' most one matching location is removed per call.
         Dim locationNames() As String = trustedLocationsRegKey.GetSubKeyNames()
-        For locationNumber = 0 To locationNames.Length - 1
-            trustedLocationsRegKeyPath = "Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations\" & locationNames(locationNumber)
+        For locationIdx = 0 To locationNames.Length - 1
+            trustedLocationsRegKeyPath = "Software\Microsoft\Office\" & olVersion & ".0\" & msOfficeProduct & "\Security\Trusted Locations\" & locationNames(locationIdx)
             atLine = 4
             thisTrustedLocationRegKey = My.Computer.Registry.CurrentUser.OpenSubKey(trustedLocationsRegKeyPath, True)
             atLine = 6
@@ -748,7 +747,7 @@ ErrorOccurred:
                 removed = True
                 atLine = 8
                 thisTrustedLocationRegKey.Close()
-                ' Exit For leaves locationNumber at the matching index, which the delete below
+                ' Exit For leaves locationIdx at the matching index, which the delete below
                 ' relies on.
                 Exit For
             End If
@@ -757,7 +756,7 @@ ErrorOccurred:
 
         If (removed = True) Then
             atLine = 12
-            trustedLocationsRegKey.DeleteSubKeyTree(locationNames(locationNumber))
+            trustedLocationsRegKey.DeleteSubKeyTree(locationNames(locationIdx))
         End If
 
         atLine = 14
