@@ -286,7 +286,6 @@ ErrorOccurred:
         Dim reg As New CRegistry
         Dim useKey As Integer
         Dim ret As String
-        Dim subKey As Boolean
 
 		'64-bit, 32-bit, and PA platforms
         useKey = reg.OpenKey("Software\VB and VBA Program Settings", HKEY_CURRENT_USER, KEY_ALL_ACCESS)
@@ -296,7 +295,7 @@ ErrorOccurred:
                 ' The prefix test is case-sensitive. It also matches the key holding this tool's
                 ' own "Uninstaller" settings, which were read at load.
                 If Strings.Left(ret, Len("ElnetoSoftware")) = "ElnetoSoftware" Then
-                    subKey = reg.DeleteKey(ret)
+                    reg.DeleteKey(ret)
                     ' After each deletion the enumeration restarts from FindFirst instead of going
                     ' on. This way the listing is never walked further after it has changed. The
                     ' loop ends when an empty name comes back.
@@ -317,43 +316,41 @@ ErrorOccurred:
 
     Function DeleteResiliencyValue() As Boolean
         On Error Resume Next
-        Dim ret As Boolean
-
         Dim keyPath As String
 
         ' The Office version keys run from 11.0 to 16.0. There is no 13.0 because Office has no
         ' such version.
         keyPath = "Software\Microsoft\Office\11.0\Outlook\Resiliency"
-        ret = DeleteSpecificResiliencyValue(keyPath)
+        DeleteSpecificResiliencyValue(keyPath)
 
         keyPath = "Software\Microsoft\Office\12.0\Outlook\Resiliency"
-        ret = DeleteSpecificResiliencyValue(keyPath)
+        DeleteSpecificResiliencyValue(keyPath)
 
         keyPath = "Software\Microsoft\Office\14.0\Outlook\Resiliency"
-        ret = DeleteSpecificResiliencyValue(keyPath)
+        DeleteSpecificResiliencyValue(keyPath)
 
         keyPath = "Software\Microsoft\Office\15.0\Outlook\Resiliency"
-        ret = DeleteSpecificResiliencyValue(keyPath)
+        DeleteSpecificResiliencyValue(keyPath)
 
         keyPath = "Software\Microsoft\Office\16.0\Outlook\Resiliency"
-        ret = DeleteSpecificResiliencyValue(keyPath)
+        DeleteSpecificResiliencyValue(keyPath)
 
         ' The WOW6432Node copies are tried only from a 64-bit process (IntPtr.Size = 8).
         If IntPtr.Size = 8 Then
             keyPath = "Software\WOW6432Node\Microsoft\Office\11.0\Outlook\Resiliency"
-            ret = DeleteSpecificResiliencyValue(keyPath)
+            DeleteSpecificResiliencyValue(keyPath)
 
             keyPath = "Software\WOW6432Node\Microsoft\Office\12.0\Outlook\Resiliency"
-            ret = DeleteSpecificResiliencyValue(keyPath)
+            DeleteSpecificResiliencyValue(keyPath)
 
             keyPath = "Software\WOW6432Node\Microsoft\Office\14.0\Outlook\Resiliency"
-            ret = DeleteSpecificResiliencyValue(keyPath)
+            DeleteSpecificResiliencyValue(keyPath)
 
             keyPath = "Software\WOW6432Node\Microsoft\Office\15.0\Outlook\Resiliency"
-            ret = DeleteSpecificResiliencyValue(keyPath)
+            DeleteSpecificResiliencyValue(keyPath)
 
             keyPath = "Software\WOW6432Node\Microsoft\Office\16.0\Outlook\Resiliency"
-            ret = DeleteSpecificResiliencyValue(keyPath)
+            DeleteSpecificResiliencyValue(keyPath)
         End If
 
         DeleteResiliencyValue = True
@@ -393,7 +390,6 @@ ErrorOccurred:
                     If str <> "" Then
                         If str.Contains("elneto") Then
                             deletedCount = deletedCount + 1
-                            Dim name As String = str
                             regDisabledItems.DeleteValue(valueName)
                         End If
                     End If
@@ -515,7 +511,6 @@ ErrorOccurred:
         On Error Resume Next
 
         Dim atLine As Integer
-        Dim regKeyName As String
         Dim regRoot As Microsoft.Win32.RegistryKey
         Dim subkeyNames() As String
         Dim subkeyIdx As Integer
@@ -524,8 +519,7 @@ ErrorOccurred:
         Dim regSubkey As Microsoft.Win32.RegistryKey
         Dim ret As Boolean = False
 
-        regKeyName = keyName
-        regRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(regKeyName, True)
+        regRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(keyName, True)
         subkeyNames = regRoot.GetSubKeyNames()
         For subkeyIdx = subkeyNames.GetLowerBound(0) To subkeyNames.GetUpperBound(0)
             subkeyPath = subkeyNames(subkeyIdx)
@@ -841,7 +835,7 @@ ErrorOccurred:
                 Dim delegateObj As [Delegate] = System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(procAddress, DelegateFunctionType)
                 ' The HRESULT from DllUnregisterServer is not checked. True means only that the
                 ' export was found and called.
-                Dim retVal2 As Integer = CInt(delegateObj.DynamicInvoke())
+                delegateObj.DynamicInvoke()
                 APIInvoke = True
                 delegateObj = Nothing
             End If
